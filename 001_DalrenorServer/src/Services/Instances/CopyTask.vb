@@ -138,6 +138,7 @@ Friend NotInheritable Class CopyTask : Inherits InstanceTask
         inv.Components.Add(InstanceEntity)
 
         InstanceData = New Instance
+        InstanceData.Plugins = New List(Of Integer)
         ' A freshly generated ID names the copied database and the repository folder, keeping them
         ' apart from the source.
         InstanceData.ID = Instance.GenerateID
@@ -162,7 +163,7 @@ Friend NotInheritable Class CopyTask : Inherits InstanceTask
 
     Private Sub InstallPlugins()
         ' An empty source plugin list skips this step.
-        If SourceInstanceData.Plugins?.Count = 0 Then Exit Sub
+        If SourceInstanceData.Plugins Is Nothing OrElse SourceInstanceData.Plugins.Count = 0 Then Exit Sub
 
         LogInfo("Installing plugins ...")
 

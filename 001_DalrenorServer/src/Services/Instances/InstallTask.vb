@@ -42,7 +42,8 @@ Friend NotInheritable Class InstallTask : Inherits InstanceTask
             Log.Error("Task failed!", ex)
         End Try
 
-        If Failed Then
+        ' An instance that is already installed, or was not found, is left as it is.
+        If Failed AndAlso InstanceData IsNot Nothing AndAlso Not InstanceData.Installed Then
             LogWarn("Cleaning up failed install ...")
             ' Cleanup removes the whole instance through DeleteTask rather than undoing individual
             ' steps.

@@ -54,8 +54,9 @@ Namespace Services.Plugins
 
             Me.AddAction(AddressOf Me.InitPlugin)
 
-            ' The actions are queued in this order: load the plugin, store the package, then mark
-            ' the plugin present and save it.
+            ' The actions are queued in this order: load the plugin, check the package is a zip,
+            ' store it, then mark the plugin present and save it.
+            Me.AddAction(AddressOf Me.ValidatePackage)
             Me.AddAction(AddressOf Me.SavePackage)
 
             'Post load task
