@@ -2,6 +2,7 @@
 ' (Jade.Server.Host): NHibernate sessions over PostgreSQL (Npgsql) in place of SQL Server. The SQL
 ' Server queries handed to CreateSQLQuery are adapted for PostgreSQL.
 Imports System.IO
+Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports Microsoft.Web.Administration
 Imports NHibernate
@@ -94,7 +95,8 @@ Namespace Jade.Data
     End Class
 
     ''' <summary>
-    ''' A transaction on the current session, committed when it is disposed.
+    ''' A transaction on the current session, committed when it is disposed, or rolled back when it is
+    ''' disposed by an exception leaving its block.
     ''' </summary>
     Public NotInheritable Class CoreTransaction
         Implements IDisposable
@@ -107,7 +109,8 @@ Namespace Jade.Data
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Try
-                If Transaction.IsActive Then Transaction.Commit()
+                If Not Transaction.IsActive Then Return
+                If Marshal.GetExceptionPointers() = IntPtr.Zero Then Transaction.Commit() Else Transaction.Rollback()
             Finally
                 Transaction.Dispose()
             End Try

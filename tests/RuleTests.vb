@@ -175,10 +175,13 @@ Public Class RuleTests
 	End Sub
 
 	<Fact>
-	Public Sub AdministratorNamesReachTheSecurityToolIntact()
+	Public Sub SecurityToolArgumentsArriveIntact()
 		Dim name As String = "a\""b c\"
+		SetMailServer("mail.example.com", 2525, "Dalrenor <noreply@example.com>")
 		Dim id As String = Hosts.LoadInstance(Hosts.InstallInstance(Hosts.Platform62, "6.2.0.60", name)).ID
 
 		Assert.Equal(True, HostFixture.Scalar(id, "SELECT ""Sysadmin"" FROM ""User"" WHERE ""Name"" = @v", name))
+		Assert.Equal("2525", CStr(HostFixture.Scalar(id, "SELECT ""Value"" FROM ""Setting"" WHERE ""Name"" = 'mail.port'")))
+		Assert.Equal("Dalrenor <noreply@example.com>", CStr(HostFixture.Scalar(id, "SELECT ""Value"" FROM ""Setting"" WHERE ""Name"" = 'mail.from'")))
 	End Sub
 End Class
