@@ -9,7 +9,6 @@ Namespace Jade.Services
     Public Enum ServiceError
         BadRequest = 400
         NotFound = 404
-        InternalError = 500
     End Enum
 
     Public Class ServiceException

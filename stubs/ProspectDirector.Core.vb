@@ -90,10 +90,10 @@ Namespace ProspectDirector.Core.Extensions.Objects
 
             Dim obj As T = DirectCast(Activator.CreateInstance(GetType(T), True), T)
             Dim found As Boolean = False
-            For Each prop As PropertyInfo In GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+            For Each prop As PropertyInfo In Columns(GetType(T))
                 Dim column As ColumnAttribute = prop.GetCustomAttribute(Of ColumnAttribute)()
                 Dim text As String = Nothing
-                If column IsNot Nothing AndAlso values.TryGetValue($"{column.ObjectName}/{column.Name}", text) Then
+                If values.TryGetValue($"{column.ObjectName}/{column.Name}", text) Then
                     prop.SetValue(obj, FromText(text, prop.PropertyType))
                     found = True
                 End If
@@ -103,9 +103,9 @@ Namespace ProspectDirector.Core.Extensions.Objects
         End Function
 
         Public Sub Save(obj As Object, entityID As Integer, index As Integer)
-            For Each prop As PropertyInfo In obj.GetType().GetProperties(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+            For Each prop As PropertyInfo In Columns(obj.GetType())
                 Dim column As ColumnAttribute = prop.GetCustomAttribute(Of ColumnAttribute)()
-                If column IsNot Nothing Then Pending.Add({entityID, column.ObjectName, index, column.Name, ToText(prop.GetValue(obj))})
+                Pending.Add({entityID, column.ObjectName, index, column.Name, ToText(prop.GetValue(obj))})
             Next
         End Sub
 
@@ -116,6 +116,13 @@ ON CONFLICT (""EntityID"", ""Object"", ""Index"", ""Column"") DO UPDATE SET ""Va
             Next
             Pending.Clear()
         End Sub
+
+        ''' <summary>
+        ''' The properties of a type that carry a [Column].
+        ''' </summary>
+        Private Shared Function Columns(type As Type) As IEnumerable(Of PropertyInfo)
+            Return type.GetProperties(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).Where(Function(p) p.IsDefined(GetType(ColumnAttribute)))
+        End Function
 
         Private Shared Function ToText(value As Object) As String
             If TypeOf value Is Boolean Then Return If(CBool(value), "1", "0")
