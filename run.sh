@@ -7,7 +7,9 @@ set -e
 cd "$(dirname "$0")"
 : "${PGUSER:=dalrenor}" "${PGPASSWORD:=dalrenor}" "${PGDATABASE:=dalrenor}"
 pg_lsclusters -h 15 main | grep -q online || pg_ctlcluster 15 main start
-as_postgres() { if [ "$(id -u)" = 0 ]; then su postgres -c "psql -X -q -tA -v ON_ERROR_STOP=1 $*"; else psql -X -q -tA -v ON_ERROR_STOP=1 "$@"; fi; }
+# The administrator's calls, to the maintenance database, whatever role and database the PG* settings name.
+as_postgres() { ( unset PGUSER PGPASSWORD PGDATABASE
+  if [ "$(id -u)" = 0 ]; then su postgres -c "psql -X -q -tA -v ON_ERROR_STOP=1 -d postgres $*"; else psql -X -q -tA -v ON_ERROR_STOP=1 -d postgres "$@"; fi ) }
 [ -n "$(as_postgres "-c \"SELECT 1 FROM pg_roles WHERE rolname = '$PGUSER'\"")" ] ||
   as_postgres "-c \"CREATE ROLE \\\"$PGUSER\\\" LOGIN CREATEDB CREATEROLE PASSWORD '$PGPASSWORD'\""
 [ -n "$(as_postgres "-c \"SELECT 1 FROM pg_database WHERE datname = '$PGDATABASE'\"")" ] ||

@@ -27,7 +27,21 @@ Public Module Program
   delete-platform | start-pool | stop-pool ID
   list-upgrades | list-plugins INSTANCE-ID"
 
+	''' <summary>
+	''' Runs one command; a request that a service or an action's editor refuses prints the reason.
+	''' </summary>
 	Public Function Main(args As String()) As Integer
+		Try
+			Return RunCommand(args)
+		Catch ex As ServiceException
+			Console.WriteLine($"Refused ({ex.Code}): {ex.Message}")
+		Catch ex As ArgumentException
+			Console.WriteLine($"Refused: {ex.Message}")
+		End Try
+		Return 1
+	End Function
+
+	Private Function RunCommand(args As String()) As Integer
 		If args.Length = 0 Then
 			Console.WriteLine(USAGE)
 			Return 1

@@ -1,8 +1,8 @@
 Imports Npgsql
 
 ''' <summary>
-''' Starts the hosts once on a new test database (PGDATABASE, default dalrenor_test) with folders
-''' in a new temporary directory, sets up the inventory and uploads two platforms and a plugin.
+''' Starts the hosts once on a new test database, always dalrenor_test, with folders in a new
+''' temporary directory, sets up the inventory and uploads two platforms and a plugin.
 ''' </summary>
 Public Class HostFixture
 	Implements IDisposable
@@ -14,7 +14,7 @@ Public Class HostFixture
 	Public ReadOnly Installer As Integer
 
 	Public Sub New()
-		Dim name As String = If(Environment.GetEnvironmentVariable("PGDATABASE"), "dalrenor_test")
+		Const name As String = "dalrenor_test"
 		Environment.SetEnvironmentVariable("PGDATABASE", name)
 		Dim server As New NpgsqlConnectionStringBuilder With {
 			.Host = If(Environment.GetEnvironmentVariable("PGHOST"), "localhost"), .Port = CInt(If(Environment.GetEnvironmentVariable("PGPORT"), "5432")),
