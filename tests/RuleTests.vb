@@ -108,6 +108,24 @@ Public Class RuleTests
 	End Sub
 
 	<Fact>
+	Public Sub InstallWorksAfterAPlatformExtractionThatStoppedPartway()
+		Dim platform As Integer = Hosts.UploadPlatform("6.2.4.0", "6.0.0.0")
+		Dim broken As String = Path.Combine(Hosts.Root, "stops-partway.zip")
+		IO.File.Copy(Path.Combine(Hosts.Root, "platform-6.2.4.0.zip"), broken)
+		' Its extraction stops partway, at PDDBX.ZIP, which comes after a folder of that name.
+		Using package As ZipArchive = ZipFile.Open(broken, ZipArchiveMode.Update)
+			package.GetEntry("PDDBX.ZIP").Delete()
+			package.CreateEntry("PDDBX.ZIP/readme.txt")
+			package.CreateEntry("PDDBX.ZIP")
+		End Using
+		Assert.False(Hosts.Run("UploadPlatform", platform, "FileName", "broken.zip", "FilePath", broken).Failed)
+		Assert.True(Hosts.Run("InstallInstance", CreateInstance("Stopped partway", platform, "6.2.4.0"), "AdminEmail", "e@example.com", "AdminUsername", "a", "AdminPassword", "p").Failed)
+
+		Assert.False(Hosts.Run("UploadPlatform", platform, "FileName", "platform.zip", "FilePath", Path.Combine(Hosts.Root, "platform-6.2.4.0.zip")).Failed)
+		Hosts.InstallInstance(platform, "6.2.4.0")
+	End Sub
+
+	<Fact>
 	Public Sub CopyOfAnInstanceWithoutPluginsWorks()
 		Dim status = Hosts.Run("CopyInstance", Hosts.InstallInstance(Hosts.Platform62, "6.2.0.60"))
 
@@ -135,8 +153,12 @@ Public Class RuleTests
 		Dim instance As Integer = Hosts.InstallInstance(Hosts.Platform62, "6.2.0.60")
 		Dim target As Integer = Hosts.UploadPlatform("6.9.0.0", "6.2.5.0")
 
-		AssertFailed(WaitFor(ServiceLocator.Get(Of IInstanceService)().Upgrade(instance, target).Result), "Upgrade to target platform not supported.")
+		Dim service = ServiceLocator.Get(Of IInstanceService)()
+		Dim status = WaitFor(service.Upgrade(instance, target).Result)
+		AssertFailed(status, "Upgrade to target platform not supported.")
+		Assert.DoesNotContain("Stopping application pool ...", status.Messages)
 		Assert.Equal(Hosts.Platform62, Hosts.LoadInstance(instance).PlatformID)
+		Assert.Equal({"Instance entity not found."}, WaitFor(service.Upgrade(999999, target).Result).Messages)
 	End Sub
 
 	<Fact>
@@ -169,6 +191,10 @@ Public Class RuleTests
 
 		Dim id As String = Hosts.LoadInstance(instance).ID
 		Assert.Equal(2L, HostFixture.Scalar(id, "SELECT count(*) FROM ""License"" WHERE ""Name"" IN ('platform.xml', 'installer.xml')"))
+		Dim unlicensed As Integer = CreatePlugin("Reports", CreatePluginType("Reports", "reports"), "1.0", "5.0.0.0", "5.9.0.0")
+		Assert.False(Hosts.Run("UploadPluginPackage", unlicensed, "FileName", "installer.zip", "FilePath", Path.Combine(Hosts.Root, "installer.zip")).Failed)
+		AssertFailed(Hosts.Run("InstallPlugin", instance, "PluginID", CStr(unlicensed)), "reports.xml")
+		Assert.Equal(ObjectState.Started, HostFixture.PoolState(id))
 		Assert.Null(HostFixture.Scalar(id, "SELECT ""Value"" FROM ""Setting"" WHERE ""Name"" = 'license-key'"))
 		Dim current As String = Hosts.LoadInstance(Hosts.InstallInstance(Hosts.Platform62, "6.2.0.60")).ID
 		Assert.Equal(0L, HostFixture.Scalar(current, "SELECT count(*) FROM ""License"""))

@@ -11,6 +11,8 @@ Friend MustInherit Class ToolBase(Of T As ToolBase(Of T))
 
 	Protected Shared ReadOnly Log As ILog = LogManager.GetLogger(Of T)()
 
+	Private Shared ReadOnly ExtractLock As New Object
+
 #Region "Methods"
 	Protected Shared Sub DeleteFiles(root As String, pattern As String)
 		If Directory.Exists(root) Then
@@ -25,18 +27,22 @@ Friend MustInherit Class ToolBase(Of T As ToolBase(Of T))
 	End Sub
 
 	Protected Shared Sub ExtractTool(toolPath As String, toolName As String)
-		' Extraction happens only when the folder is missing. An existing folder is used as
-		' is, with no check of its contents.
-		If Not Directory.Exists(toolPath) Then
-			Log.InfoFormat("Extracting {0} files ...", toolName)
+		' Extraction happens only when the folder is missing. It goes into a temporary folder that
+		' is moved into place once complete, under a lock, so an existing folder is always whole.
+		SyncLock ExtractLock
+			If Not Directory.Exists(toolPath) Then
+				Log.InfoFormat("Extracting {0} files ...", toolName)
 
-			' The archive sits beside the target folder. For example, root\PDSEC is extracted
-			' from root\PDSEC.ZIP.
-			Dim zipPath As String = $"{toolPath}.ZIP"
+				' The archive sits beside the target folder. For example, root\PDSEC is extracted
+				' from root\PDSEC.ZIP.
+				Dim zipPath As String = $"{toolPath}.ZIP"
+				Dim tempPath As String = $"{toolPath}.tmp"
 
-			Directory.CreateDirectory(toolPath)
-			ZipFile.ExtractToDirectory(zipPath, toolPath)
-		End If
+				If Directory.Exists(tempPath) Then Directory.Delete(tempPath, True)
+				ZipFile.ExtractToDirectory(zipPath, tempPath)
+				Directory.Move(tempPath, toolPath)
+			End If
+		End SyncLock
 	End Sub
 
 	Protected Shared Function RunProcess(exePath As String, args As String, Optional safe As Boolean = False) As Integer

@@ -90,17 +90,18 @@ Friend NotInheritable Class CopyTask : Inherits InstanceTask
     End Sub
 
     Private Sub RollbackCopy()
-        ' The app pool and app folders are only removed when application creation was recorded.
-        ' The database is dropped on its own flag.
+        ' Each step is undone on its own flag. The app folders, named by the new instance ID, are
+        ' made only after the database copy, so they go with the database.
         If Operations.Contains(Operation.CreateApplication) Then
             DeleteApplication()
-            If Operations.Contains(Operation.CreateAppPool) Then
-                DeleteAppPool()
-            End If
-            DeleteAppFolders()
         End If
-        If Operations.Contains(Operation.CopyDatabase) Then _
+        If Operations.Contains(Operation.CreateAppPool) Then
+            DeleteAppPool()
+        End If
+        If Operations.Contains(Operation.CopyDatabase) Then
+            DeleteAppFolders()
             DeleteDatabase()
+        End If
     End Sub
 
     Private Sub InitSource()

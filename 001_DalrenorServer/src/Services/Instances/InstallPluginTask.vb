@@ -36,12 +36,15 @@ Namespace Services.Instances
                 Me.Failed = True
                 Log.Error("Task failed!", ex)
             End Try
+
+            ' A step that fails once the pool is stopped leaves it to be started here.
+            If Me.Failed AndAlso PoolStopped Then StartAppPool()
         End Sub
 
         ''' <summary>
-        ''' The pool is stopped before plugin files are overwritten and restarted only after the
-        ''' licence is added. UpdateInstance is last, so the plugin is recorded only when every step
-        ''' before it completes.
+        ''' The pool is stopped before plugin files are overwritten and restarted after the licence
+        ''' is added, or by Run(state) once a step fails. UpdateInstance is last, so the plugin is
+        ''' recorded only when every step before it completes.
         ''' </summary>
         Private Sub Run()
             AddAction(AddressOf InitInstance)

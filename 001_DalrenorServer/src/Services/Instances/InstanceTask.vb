@@ -21,6 +21,13 @@ Namespace Services.Instances
 
         Protected PlatformPath As String
 
+        ''' <summary>
+        ''' Set by StopAppPool, so a task that fails afterwards knows the pool needs starting again.
+        ''' </summary>
+        Protected PoolStopped As Boolean
+
+        Private Shared ReadOnly ExtractLock As New Object
+
         Protected Sub InitSettings()
             LoadSettings()
             WebApp.ValidateConfiguration(Settings)
@@ -49,12 +56,17 @@ Namespace Services.Instances
             ' reuses one extracted copy.
             PlatformPath = GetWorkDirectory("platform", PlatformData.Version)
 
-            ' Extraction runs only when the folder is absent. An existing folder is used as it
-            ' stands, whatever it holds.
-            If Not Directory.Exists(PlatformPath) Then
-                LogInfo("Extracting platform files ...")
-                ZipFile.ExtractToDirectory(file.RepositoryPath, PlatformPath)
-            End If
+            ' Extraction runs only when the folder is absent. It goes into a temporary folder that is
+            ' moved into place once complete, under a lock, so an existing folder is always whole.
+            SyncLock ExtractLock
+                If Not Directory.Exists(PlatformPath) Then
+                    LogInfo("Extracting platform files ...")
+                    Dim tempPath As String = PlatformPath & ".tmp"
+                    If Directory.Exists(tempPath) Then Directory.Delete(tempPath, True)
+                    ZipFile.ExtractToDirectory(file.RepositoryPath, tempPath)
+                    Directory.Move(tempPath, PlatformPath)
+                End If
+            End SyncLock
         End Sub
 
         Protected Function FindPlugin(platform As Platform, pluginType As Integer) As Integer?
@@ -143,6 +155,7 @@ ORDER BY p.[Version] DESC
 
         Protected Sub StopAppPool()
             LogInfo("Stopping application pool ...")
+            PoolStopped = True
             WebApp.StopAppPool(InstanceData.ID)
         End Sub
 

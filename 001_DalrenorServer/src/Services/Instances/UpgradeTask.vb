@@ -50,9 +50,10 @@ Namespace Services.Instances
                 Log.Error("Task failed!", ex)
             End Try
 
-            ' Runs after the session and transaction are disposed, for both failure kinds.
-            ' Exceptions raised during rollback are not caught here.
-            If Me.Failed Then
+            ' Runs after the session and transaction are disposed, for both failure kinds, once the
+            ' pool was stopped, as the steps before that leave nothing to undo. Exceptions raised
+            ' during rollback are not caught here.
+            If Me.Failed AndAlso PoolStopped Then
                 RollbackUpgrade()
             End If
         End Sub
