@@ -141,19 +141,19 @@ Friend NotInheritable Class WebApp
 		SyncLock Lock
 			Using server As New ServerManager
 				Dim config As Configuration = GetSite(server, settings.WebSiteName).Applications($"/{instanceID}").GetWebConfiguration
-				Dim [section] As ConfigurationElement = config.GetSection("connectionStrings")
+				Dim section As ConfigurationElement = config.GetSection("connectionStrings")
 
 				' Only existing entries named exactly visiv or pddb are updated, and both get
 				' the same instance connection string. Nothing is added if neither exists.
-				For Each [setting] As ConfigurationElement In [section].GetCollection
-					Dim name As String = CStr([setting].GetAttributeValue("name"))
+				For Each setting As ConfigurationElement In section.GetCollection
+					Dim name As String = CStr(setting.GetAttributeValue("name"))
 
 					If String.Equals(name, "visiv") Then
-						[setting].SetAttributeValue("connectionString", DAL.GetConnectionString(instanceID))
+						setting.SetAttributeValue("connectionString", DAL.GetConnectionString(instanceID))
 					End If
 
 					If String.Equals(name, "pddb") Then
-						[setting].SetAttributeValue("connectionString", DAL.GetConnectionString(instanceID))
+						setting.SetAttributeValue("connectionString", DAL.GetConnectionString(instanceID))
 					End If
 				Next
 

@@ -170,15 +170,15 @@ Friend NotInheritable Class CopyTask : Inherits InstanceTask
 
         ' Plugins with no match for the target platform are left off the copy and only logged as a
         ' warning.
-        For Each pluginID In SourceInstanceData.Plugins.ToList
-            Dim id = FindPlugin(PlatformData, pluginID)
+        For Each pluginType In SourceInstanceData.Plugins.ToList
+            Dim id = FindPlugin(PlatformData, pluginType)
             If id.HasValue Then
                 LoadPlugin(id.Value)
                 ExtractPluginFiles()
-                InstanceData.Plugins.Add(pluginID)
+                InstanceData.Plugins.Add(pluginType)
             Else
-                InstanceData.Plugins.Remove(pluginID)
-                Dim plugin = SelectionListItem.Load(pluginID)
+                InstanceData.Plugins.Remove(pluginType)
+                Dim plugin = SelectionListItem.Load(pluginType)
                 LogWarn("Unable to find a suitable '{0}' plugin.", plugin.Label)
             End If
         Next

@@ -156,8 +156,8 @@ Namespace Services.Instances
             LogInfo("Installing plugins ...")
 
             ' Iterates a copy, because unmatched types are removed from the list inside the loop.
-            For Each [type] In InstanceData.Plugins.ToList()
-                Dim pluginID = FindPlugin(PlatformData, [type])
+            For Each type In InstanceData.Plugins.ToList()
+                Dim pluginID = FindPlugin(PlatformData, type)
 
                 If pluginID IsNot Nothing Then
                     ' we have (or need to find) a suitable plugin version for the (target) instance platform version.
@@ -167,9 +167,9 @@ Namespace Services.Instances
                     ExtractPluginFiles()
                 Else
                     ' no suitable plugin found in repository for the given platform version
-                    InstanceData.Plugins.Remove([type])
+                    InstanceData.Plugins.Remove(type)
 
-                    Dim pluginType = SelectionListItem.Load([type])
+                    Dim pluginType = SelectionListItem.Load(type)
                     LogWarn("Unable to find a suitable '{0}' plugin.", pluginType.Label)
                 End If
             Next

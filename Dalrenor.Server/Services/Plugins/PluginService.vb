@@ -30,11 +30,11 @@ Namespace Services.Plugins
         ''' <summary>
         ''' Delete an uploaded plugin.
         ''' </summary>
-        ''' <param name="platformID"></param>
+        ''' <param name="pluginID"></param>
         ''' <returns></returns>
         <ServiceOperation()>
-        Friend Function Delete(platformID As Integer) As ServiceResponse(Of Guid?) Implements IPluginService.Delete
-            Return New ServiceResponse(Of Guid?)(DeleteTask.Run(platformID))
+        Friend Function Delete(pluginID As Integer) As ServiceResponse(Of Guid?) Implements IPluginService.Delete
+            Return New ServiceResponse(Of Guid?)(DeleteTask.Run(pluginID))
         End Function
 
         ''' <summary>
