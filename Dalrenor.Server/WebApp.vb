@@ -18,8 +18,7 @@ Friend NotInheritable Class WebApp
 			Using server As New ServerManager
 				' The pool name is the instance ID, and CreateApplication assigns apps to a
 				' pool of that same name.
-				Dim appName As String = instanceID
-				Dim appPool As ApplicationPool = server.ApplicationPools.Add(appName)
+				Dim appPool As ApplicationPool = server.ApplicationPools.Add(instanceID)
 
 				appPool.AutoStart = True
 				appPool.ManagedRuntimeVersion = "v4.0"
@@ -177,9 +176,7 @@ Friend NotInheritable Class WebApp
 
 #Region "Web Server Methods"
 	Private Shared Function GetSite(server As ServerManager, siteName As String) As Site
-		Dim site As Site
-
-		site = server.Sites(siteName)
+		Dim site As Site = server.Sites(siteName)
 
 		If site Is Nothing Then Throw New InvalidOperationException($"Web Site '{siteName}' not found.")
 

@@ -1,7 +1,6 @@
 Imports Microsoft.Web.Administration
 Imports Jade.Data
 Imports Jade.Data.Entities
-Imports Jade.Log
 Imports Jade.Server.Services
 Imports Jade.Services.Tasks
 Imports ProspectDirector.Core

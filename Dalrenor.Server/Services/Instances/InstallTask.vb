@@ -1,6 +1,5 @@
 Imports Microsoft.Web.Administration
 Imports Jade.Data
-Imports Jade.Log
 Imports Jade.Server.Services
 Imports Dalrenor.Services.Instances
 

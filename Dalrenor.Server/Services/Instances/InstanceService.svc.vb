@@ -1,5 +1,4 @@
 Imports Jade.Data
-Imports Jade.Log
 Imports Jade.Server.Services
 Imports Jade.Services
 Imports Jade.Services.Tasks

@@ -72,7 +72,7 @@ Namespace Services.Instances
         Protected Function FindPlugin(platform As Platform, pluginType As Integer) As Integer?
             ' Returns the highest-Version plugin of the type whose Min/MaxPlatformVersion range
             ' includes the platform version. The bounds are inclusive and the package must exist.
-            Dim sql = New XCData("
+            Dim sql As String = <![CDATA[
 SELECT TOP 1 e.[EntityID]
 FROM [dbo].[Entity] AS e
 INNER JOIN [dbo].[Entity_Type] AS et ON et.[EntityTypeID] = e.[EntityTypeID]
@@ -83,8 +83,7 @@ AND p.[Exists] = 1
 AND p.[MinPlatformVersion] <= :version
 AND p.[MaxPlatformVersion] >= :version
 ORDER BY p.[Version] DESC
-").Value.Trim()
-            Dim version = platform.Version
+]]>.Value.Trim()
             Dim query = CurrentSession.CreateSQLQuery(sql, False)
             query.SetInt32("type", pluginType)
             query.SetString("version", platform.Version)
@@ -120,10 +119,10 @@ ORDER BY p.[Version] DESC
 
                         ' Entry names ending in a separator have an empty file name and stand for
                         ' folders.
-                        If IO.Path.GetFileName(dst).Length = 0 Then
+                        If Path.GetFileName(dst).Length = 0 Then
                             Directory.CreateDirectory(dst)
                         Else
-                            Directory.CreateDirectory(IO.Path.GetDirectoryName(dst))
+                            Directory.CreateDirectory(Path.GetDirectoryName(dst))
                             ' overwrite=True lets plugin files replace files from the platform
                             ' package.
                             entry.ExtractToFile(dst, True)
@@ -172,12 +171,12 @@ ORDER BY p.[Version] DESC
         Protected Sub ExtractAppFiles()
             LogInfo("Extracting application files ...")
 
-            ' Phase 2 - single package for all versions
+            ' A single package for all versions.
             Dim packagePath As String = Path.Combine(PlatformPath, "VeldemexPlatform.zip")
 
             ' VeldemexPlatform.zip is preferred. ProspectDirector.zip is used only when it is
             ' absent.
-            If Not IO.File.Exists(packagePath) Then
+            If Not File.Exists(packagePath) Then
                 packagePath = Path.Combine(PlatformPath, "ProspectDirector.zip")
             End If
 

@@ -27,7 +27,7 @@ Namespace Services.Platforms
             Try
                 Using session As New CoreSession
                     Using trans As New CoreTransaction
-                        MyClass.Delete()
+                        Delete()
                     End Using
                 End Using
             Catch ex As TaskException

@@ -49,8 +49,8 @@ Namespace Services.Platforms
             End Using
         End Function
 
-        Private Shared Function FindUpgrades(version As String) As Dalrenor.Services.Platforms.PlatformCollection
-            Dim sql As New XCData("
+        Private Shared Function FindUpgrades(version As String) As PlatformCollection
+            Dim sql As String = <![CDATA[
 SELECT e.[EntityID], e.[Name], p.[Changes]
 FROM [dbo].[Entity] AS e
 INNER JOIN [dbo].[Entity_Type] AS et ON et.[EntityTypeID] = e.[EntityTypeID]
@@ -61,8 +61,8 @@ AND p.[Installable] = 1
 AND p.[Version] > :version
 AND p.[MinUpgradeVersion] <= :version
 ORDER BY p.[Version] DESC;
-")
-            Dim query = CurrentSession.CreateSQLQuery(sql.Value.Trim, False)
+]]>.Value.Trim()
+            Dim query = CurrentSession.CreateSQLQuery(sql, False)
             query.SetString("version", version)
             Dim col As New PlatformCollection
             For Each row In query.List(Of Object())
@@ -75,7 +75,7 @@ ORDER BY p.[Version] DESC;
         End Function
 
         Private Shared Function GetVersion(instanceID As Integer) As String
-            If Jade.Data.Entities.PersistableBase(Of EntityBase, Integer).Load(instanceID) Is Nothing Then _
+            If EntityBase.Load(instanceID) Is Nothing Then _
                 Throw New ServiceException(ErrorCodes.EntityNotFound, "Instance entity not found.")
             Dim inst As Instance = Instance.Load(instanceID)
             If inst Is Nothing Then _

@@ -1,8 +1,6 @@
 Imports System.IO.Compression
 Imports Jade.Data
 Imports Jade.Data.Entities
-Imports Jade.Install
-Imports Jade.Log
 Imports Jade.Server.Services
 Imports Dalrenor.Services.Instances
 Imports ProspectDirector.Core.Extensions
@@ -12,8 +10,5 @@ Namespace Services.Platforms
 ''' Base for platform tasks. It adds no members of its own.
 ''' </summary>
 Friend MustInherit Class PlatformTask : Inherits DalrenorTask
-    Protected Sub New()
-    End Sub
-
 End Class
 End Namespace

@@ -41,7 +41,7 @@ Namespace Services.Platforms
             Try
                 Using session As New CoreSession
                     Using trans As New CoreTransaction
-                        MyClass.Upload()
+                        Upload()
                     End Using
                 End Using
             Catch ex As TaskException

@@ -53,8 +53,8 @@ Namespace Services.Plugins
             End Using
         End Function
 
-        Private Shared Function FindPlugins(version As String) As Dalrenor.Services.Plugins.PluginCollection
-            Dim sql As New XCData("
+        Private Shared Function FindPlugins(version As String) As PluginCollection
+            Dim sql As String = <![CDATA[
 SELECT e.[EntityID], e.[Name]
 FROM [dbo].[Entity] AS e
 INNER JOIN [dbo].[Entity_Type] AS et ON et.[EntityTypeID] = e.[EntityTypeID]
@@ -65,8 +65,8 @@ AND p.[Exists] = 1
 AND p.[MinPlatformVersion] <= :version
 AND p.[MaxPlatformVersion] >= :version
 ORDER BY item.[Label], p.[Version] DESC
-")
-            Dim query = CurrentSession.CreateSQLQuery(sql.Value.Trim, False)
+]]>.Value.Trim()
+            Dim query = CurrentSession.CreateSQLQuery(sql, False)
             query.SetString("version", version)
             Dim col As New PluginCollection
             For Each row In query.List(Of Object())
@@ -79,7 +79,7 @@ ORDER BY item.[Label], p.[Version] DESC
         End Function
 
         Private Shared Function GetVersion(instanceID As Integer) As String
-            If Jade.Data.Entities.PersistableBase(Of EntityBase, Integer).Load(instanceID) Is Nothing Then _
+            If EntityBase.Load(instanceID) Is Nothing Then _
                 Throw New ServiceException(ErrorCodes.EntityNotFound, "Instance entity not found.")
             Dim inst As Instance = Instance.Load(instanceID)
             If inst Is Nothing Then _

@@ -7,7 +7,7 @@ Namespace Services.Plugins
     NotInheritable Class UploadTask
         Inherits PluginTask
 
-        Private Sub New(ByVal req As Dalrenor.Services.Plugins.UploadRequest)
+        Private Sub New(req As Dalrenor.Services.Plugins.UploadRequest)
             Me.Request = req
         End Sub
 
@@ -15,7 +15,7 @@ Namespace Services.Plugins
 
 #Region " Create Task "
 
-        Friend Shared Function Run(ByVal req As Dalrenor.Services.Plugins.UploadRequest) As Guid?
+        Friend Shared Function Run(req As Dalrenor.Services.Plugins.UploadRequest) As Guid?
             Dim task As New UploadTask(req)
             task.RunTask(AddressOf task.Process, Nothing)
 
