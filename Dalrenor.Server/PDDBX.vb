@@ -32,7 +32,7 @@ Friend NotInheritable Class PDDBX
 	Friend Shared Sub Install(instanceID As String, platformRoot As String)
 		Dim exitCode As Integer = Execute(instanceID, platformRoot)
 
-		If exitCode <> 0 Then
+		If exitCode <> DBX_ExitCode.OK Then
 			Throw New Exception("Database install failed.")
 		End If
 	End Sub
@@ -40,7 +40,7 @@ Friend NotInheritable Class PDDBX
 	Friend Shared Sub Upgrade(instanceID As String, platformRoot As String)
 		Dim exitCode As Integer = Execute(instanceID, platformRoot)
 
-		If exitCode <> 0 Then
+		If exitCode <> DBX_ExitCode.OK Then
 			' VersionNotSupported (2) gets its own message so callers can tell an unsupported
 			' upgrade path from a general failure.
 			If exitCode = DBX_ExitCode.VersionNotSupported Then
