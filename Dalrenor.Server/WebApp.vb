@@ -29,7 +29,6 @@ Friend NotInheritable Class WebApp
 				appPool.ProcessModel.Password = settings.AppPoolPassword
 
 				Dim schedule As RecycleTimeCollection = appPool.Recycling.PeriodicRestart.Schedule
-				' Recycle once a day at 02:00.
 				Dim time As New TimeSpan(2, 0, 0)	'Daily at 02:00
 				schedule.Add(time)
 
